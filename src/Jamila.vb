@@ -23,15 +23,13 @@ Public Class Jamila
         ' Any failure, such as an unknown ProgID, returns Nothing instead of raising, so callers
         ' must check for Nothing.
         Try
-            Dim typ As Type
             ' A blank or space-only server name means the ProgID is looked up on the local
             ' machine.
             If RTrim(serverName) = "" Then
-                typ = Type.GetTypeFromProgID(progID)
+                CreateObject = Interaction.CreateObject(progID)
             Else
-                typ = Type.GetTypeFromProgID(progID, serverName)
+                CreateObject = Interaction.CreateObject(progID, serverName)
             End If
-            CreateObject = Activator.CreateInstance(typ)
         Catch
             CreateObject = Nothing
         Finally
@@ -279,6 +277,9 @@ Public Class Jamila
         Dim i, lPos As Long
         i = 1
         Do While i <= Len(sVal)
+            Do While i <= Len(sVal) And (Mid(sVal, i, 1) = " " Or Mid(sVal, i, 1) = vbTab)
+                i = i + 1
+            Loop
             If Mid(sVal, i, 1) = """" Then
                 sVar = divNext(Mid(sVal, i), """", """")
             Else
@@ -415,7 +416,7 @@ Public Class Jamila
             n = iMin + CInt(Rnd() * (iMax - iMin))
         End If
         For i = 1 To n
-            retStr = retStr & Mid(CInt(Rnd() * Len(sTrl)) + 1, 1)
+            retStr = retStr & Mid(sTrl, Int(Rnd() * Len(sTrl)) + 1, 1)
         Next
         rndStr = retStr
     End Function
@@ -509,7 +510,11 @@ Public Class Jamila
         oWStream = oWReq.GetRequestStream
         oWStream.Write(baPrm, 0, baPrm.Length)
         oWStream.Close()
-        oWRes = oWReq.GetResponse()
+        Try
+            oWRes = oWReq.GetResponse()
+        Catch ex As WebException When ex.Response IsNot Nothing
+            oWRes = ex.Response
+        End Try
         oRStream = oWRes.GetResponseStream
         oRReader = New StreamReader(oRStream)
         sResp = oRReader.ReadToEnd()
