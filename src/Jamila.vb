@@ -152,14 +152,15 @@ Public Class Jamila
     End Function
 
     ''' <summary>
-    ''' Returns the prefix of sObj from its opening sBgn up to the matching send, counting nesting
-    ''' and skipping the character after a backslash. For example "{a:{}}, x" with braces gives
-    ''' "{a:{}}". If the first character isn't sBgn it returns "", and if nothing matches it returns
-    ''' all of sObj.
+    ''' Returns the prefix of sObj from its opening sBgn up to the matching send, counting nesting,
+    ''' skipping the character after a backslash and ignoring delimiters inside quoted strings. For
+    ''' example "{a:{}}, x" with braces gives "{a:{}}". If the first character isn't sBgn it returns
+    ''' "", and if nothing matches it returns all of sObj.
     ''' </summary>
     Private Function divNext(ByVal sObj As String, ByVal sBgn As String, ByVal send As String) As String
         Dim iCont As Long
         Dim xSkp As Boolean
+        Dim xStr As Boolean
         Dim sTmp As String
         Dim i As Long
         divNext = ""
@@ -173,10 +174,12 @@ Public Class Jamila
                     sTmp = Mid(sObj, i, 1)
                     ' Checking send before sBgn lets a quote close a string when both delimiters
                     ' are the same character.
-                    If sTmp = send Then
+                    If sTmp = send And Not xStr Then
                         iCont = iCont - 1
-                    ElseIf sTmp = sBgn Then
+                    ElseIf sTmp = sBgn And Not xStr Then
                         iCont = iCont + 1
+                    ElseIf sTmp = """" Then
+                        xStr = Not xStr
                     ElseIf sTmp = "\" Then
                         xSkp = True
                     End If
@@ -261,8 +264,9 @@ Public Class Jamila
     End Function
 
     Private Function unescQuote(ByVal sVal As String) As String
-        ' Only \n and \" are turned back; other escape sequences stay as they are.
-        sVal = Replace(sVal, "\n", vbLf)
+        ' Only \\, \n and \" are turned back, read from left to right; other escape sequences stay
+        ' as they are.
+        sVal = System.Text.RegularExpressions.Regex.Replace(sVal, "\\[\\n]", Function(m) If(m.Value = "\n", vbLf, "\"))
         If Left(sVal, 1) = """" Then
             unescQuote = Replace(Mid(sVal, 2, Len(sVal) - 2), "\""", """")
         Else

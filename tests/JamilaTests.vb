@@ -16,6 +16,10 @@ Public Class JamilaTests
         Assert.Equal(New Object() {"x", "y"}, parsed(0)("list"))
         Assert.Equal(New Object() {"a", "b"}, parsed(0)("inner").Keys)
         Assert.Equal("2", parsed(0)("inner")("b"))
+        Dim quoted = jam.fromJSON("{""a"": ""x}]"", ""b"": [""]"", ""{""], ""c"": ""C:\\new""}")
+        Assert.Equal("x}]", quoted(0)("a"))
+        Assert.Equal(New Object() {"]", "{"}, quoted(0)("b"))
+        Assert.Equal("C:\new", quoted(0)("c"))
     End Sub
 
     <Fact>
