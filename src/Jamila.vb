@@ -40,7 +40,7 @@ Public Class Jamila
     Private Sub initGoScr()
         ' The script control is created once, on first use, and then reused.
         If goScr Is Nothing Then
-            goScr = CreateObject("ScriptControl", "")
+            goScr = CreateObject("MSScriptControl.ScriptControl", "")
             goScr.Language = "JScript" ' Javascriptスクリプトを使用
         End If
 
