@@ -152,12 +152,12 @@ Public Class Jamila
     End Function
 
     ''' <summary>
-    ''' Returns the prefix of sObj from its opening sBgn up to the matching send, counting nesting,
+    ''' Returns the prefix of sObj from its opening sBgn up to the matching sEnd, counting nesting,
     ''' skipping the character after a backslash and ignoring delimiters inside quoted strings. For
     ''' example "{a:{}}, x" with braces gives "{a:{}}". If the first character isn't sBgn it returns
     ''' "", and if nothing matches it returns all of sObj.
     ''' </summary>
-    Private Function divNext(ByVal sObj As String, ByVal sBgn As String, ByVal send As String) As String
+    Private Function divNext(ByVal sObj As String, ByVal sBgn As String, ByVal sEnd As String) As String
         Dim iCont As Long
         Dim xSkp As Boolean
         Dim xStr As Boolean
@@ -172,9 +172,9 @@ Public Class Jamila
             For i = 2 To Len(sObj)
                 If xSkp = False Then
                     sTmp = Mid(sObj, i, 1)
-                    ' Checking send before sBgn lets a quote close a string when both delimiters
+                    ' Checking sEnd before sBgn lets a quote close a string when both delimiters
                     ' are the same character.
-                    If sTmp = send And Not xStr Then
+                    If sTmp = sEnd And Not xStr Then
                         iCont = iCont - 1
                     ElseIf sTmp = sBgn And Not xStr Then
                         iCont = iCont + 1
@@ -277,7 +277,7 @@ Public Class Jamila
     Private Sub setDic(ByVal oDic As Object, ByVal sVal As String)
         Dim sNext As String
         Dim sVar As String
-        Dim sItm As Object
+        Dim vItm As Object
         Dim i, lPos As Long
         i = 1
         Do While i <= Len(sVal)
@@ -324,11 +324,11 @@ Public Class Jamila
             End If
             lPos = 1
             If isJSONObj(sNext) Then
-                sItm = fromJSONwk(sNext, lPos)
-                oDic(unescQuote(sVar)) = sItm
+                vItm = fromJSONwk(sNext, lPos)
+                oDic(unescQuote(sVar)) = vItm
             Else
-                sItm = fromJSONwk(sNext, lPos)
-                oDic(unescQuote(sVar)) = sItm
+                vItm = fromJSONwk(sNext, lPos)
+                oDic(unescQuote(sVar)) = vItm
             End If
         Loop
     End Sub
@@ -396,13 +396,13 @@ Public Class Jamila
     End Function
 
     Private Function getFileBinaryCont(ByVal sName As String) As Byte() 'バイナリファイルの読込
-        Dim sBuff As System.IO.FileStream
+        Dim oFStream As System.IO.FileStream
         Dim baRet() As Byte
-        sBuff = New System.IO.FileStream(sName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+        oFStream = New System.IO.FileStream(sName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         ' The buffer is sized to the file, so an empty file gives an empty array.
-        ReDim baRet(sBuff.Length - 1)
-        sBuff.Read(baRet, 0, baRet.Length)
-        sBuff.Close()
+        ReDim baRet(oFStream.Length - 1)
+        oFStream.Read(baRet, 0, baRet.Length)
+        oFStream.Close()
         getFileBinaryCont = baRet
     End Function
 
@@ -442,7 +442,7 @@ Public Class Jamila
     End Function
 
     Public Function callFuncRaw(ByVal sFunc As String, ByVal oDicPrm As Object, ByVal oDicFile As Object) As String
-        Dim baHdr() As Byte
+        Dim baCrLf() As Byte
         Dim baPrm() As Byte
         Dim baTmp() As Byte
         Dim sRes As String
@@ -483,7 +483,7 @@ Public Class Jamila
         baPrm = oEnc.GetBytes(sRes)
         If Not oDicFile Is Nothing Then
             ' ファイル情報
-            baHdr = oEnc.GetBytes(vbCrLf)
+            baCrLf = oEnc.GetBytes(vbCrLf)
             For Each sKey In oDicFile.Keys
                 Dim sFile As String
                 sFile = oDicFile.Item(sKey)
@@ -495,7 +495,7 @@ Public Class Jamila
                 baTmp = getFileBinaryCont(sFile)
                 appendBytes(baPrm, baTmp)
                 ' The CRLF closes the file's raw bytes before the next boundary.
-                appendBytes(baPrm, baHdr)
+                appendBytes(baPrm, baCrLf)
             Next
         End If
         If baPrm.Length > 0 Then
