@@ -32,7 +32,6 @@ Public Class Jamila
             End If
         Catch
             CreateObject = Nothing
-        Finally
         End Try
     End Function
 
@@ -67,10 +66,9 @@ Public Class Jamila
         Dim sResp As String
         Dim oRet(1) As Object ' 復帰値オブジェクト:[0]:戻り値状態、[1]:戻り値
         Dim oRetObj As Object ' 一時オブジェクト
-        ' Putting the ParamArray into an Object lets toJSON see the TypeName "Object()" and write
-        ' all the arguments as one JSON array.
-        oRetObj = args
-        sPostData = "_prm=" & HttpUtility.UrlEncode(toJSON(oRetObj))
+        ' toJSON sees the ParamArray's TypeName "Object()" and writes all the arguments as one JSON
+        ' array.
+        sPostData = "_prm=" & HttpUtility.UrlEncode(toJSON(args))
         ' UrlEncode output is plain ASCII, so ASCII bytes carry the whole payload.
         baData = Encoding.ASCII.GetBytes(sPostData)
         oWReq = WebRequest.Create(gsUrl)
@@ -224,9 +222,7 @@ Public Class Jamila
         Dim ndRes As Object
         Dim sNow As String
         Dim sPrm As String
-        Dim lTmp As Long
         nRes = Nothing
-        lTmp = 0
         If lPos <= Len(sVal) Then
             sPrm = Mid(sVal, lPos, 1)
             If sPrm = "[" Then ' 先頭文字が配列の時配列を取得
@@ -524,7 +520,7 @@ Public Class Jamila
         sResp = oRReader.ReadToEnd()
         oRReader.Close()
         ' A status other than 200 raises 10002 with the response body.
-        If oWRes.StatusCode = 200 Then
+        If oWRes.StatusCode = HttpStatusCode.OK Then
             callFuncRaw = sResp
         Else
             Err.Raise(CstErrCGIError, "callFuncRaw", "Error:" & sResp)
